@@ -847,7 +847,7 @@ Public Class CheckLizenz
                 dRest = ResultX - Int(ResultX / t) * t
                 ResultX = (ResultX - dRest) / BaseOut
                 If dRest >= 10 Then
-                    dMemory = Chr$(CInt(dRest + 55))
+                    dMemory = Chr(CInt(dRest + 55))
                 Else
                     dMemory = Right$(Str(dRest), Len(Str(dRest)) - 1)
                 End If
