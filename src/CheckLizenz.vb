@@ -727,7 +727,7 @@ Public Class CheckLizenz
                 If InstallDays >= 0 And InstallDays < 30 Then
                     ' Aktuelle Programmversion
                     If InstallDays > 23 Then
-                        MsgBox("Der Testzeitraum für dieses Produkt läuft in  " & InstallDays & "  Tagen ab !", vbCritical, cMess0)
+                        MsgBox("Der Testzeitraum für dieses Produkt läuft in  " & (30 - InstallDays) & "  Tagen ab !", vbCritical, cMess0)
                     End If
                     mL.Product = mTestVersion
                     mL.ProductTitel = CType(aProdTitel(mTestVersion), String)
