@@ -9,7 +9,7 @@ Public Class clsLizenz
     Private _ProductKey As String
     Private _Product As Long
     Private _ProduktTitel As String
-    Private _LizKey As Boolean
+    Private _LizenzFileExist As Boolean
     Private _InstallDays As Integer
     Private _Inhaber As String
     Private _PLZ As String
@@ -28,15 +28,12 @@ Public Class clsLizenz
         End Set
     End Property
 
-    ''' <summary>
-    ''' LizenzFileExist reads and writes the _LizKey field.
-    ''' </summary>
     Public Property LizenzFileExist() As Boolean
         Get
-            Return _LizKey
+            Return _LizenzFileExist
         End Get
         Set(ByVal Value As Boolean)
-            _LizKey = Value
+            _LizenzFileExist = Value
         End Set
     End Property
 
@@ -169,7 +166,7 @@ Public Class clsLizenz
         _ProductKey = ""
         _Product = 0
         _ProduktTitel = ""
-        _LizKey = False
+        _LizenzFileExist = False
         ' InstallDays starts at 999 until a caller sets it.
         _InstallDays = 999
         _Inhaber = ""
