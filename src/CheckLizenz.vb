@@ -13,7 +13,7 @@ Public Class CheckLizenz
 
     Private szTxtEncrypt As String
     Private szTxtDecrypt As String
-    Private o As Encoder
+    Private mEncoder As Encoder
     Private Const cMess0 = "Lanterix-Programm-Registrierung"
     Private mess1 As String = "Die von Ihnen eingegebene Lizenz ist ungültig."
     Private mess2 As String = "Das Programm läuft ab sofort als Free-Version auf diesem Rechner weiter."
@@ -225,9 +225,9 @@ Public Class CheckLizenz
         Dim lLizenz As Long = 0
 
         Try
-            o = New Encoder()
-            o.HighEncryption = True
-            o.Algorithm = AlgorithmEnum.RC2_P1 ' use Encoder RC2 Algorithm Phase I
+            mEncoder = New Encoder()
+            mEncoder.HighEncryption = True
+            mEncoder.Algorithm = AlgorithmEnum.RC2_P1 ' use Encoder RC2 Algorithm Phase I
 
             If Dir(_LizFilePath) = "" Then
 
@@ -252,7 +252,7 @@ Public Class CheckLizenz
                     szTxtEncrypt = Format(_DBInstallDate.Date, "dd.MM.yyyy")
 
                     Dim writer As New StreamWriter(_LizFilePath, False, Encoding.Default)
-                    writer.WriteLine(o.EncryptA(mEnc_Pw, szTxtEncrypt))
+                    writer.WriteLine(mEncoder.EncryptA(mEnc_Pw, szTxtEncrypt))
                     writer.Close()
 
                 ElseIf _ProductKey = 2 Or _ProductKey = 3 Then
@@ -265,7 +265,7 @@ Public Class CheckLizenz
                     writer.Write(Format(_DBInstallDate.Date, "dd.MM.yyyy"))
                     writer.Close()
 
-                    o.EncryptFile(mEnc_Pw, szHotelTmpFile, _LizFilePath)
+                    mEncoder.EncryptFile(mEnc_Pw, szHotelTmpFile, _LizFilePath)
                     Kill(szHotelTmpFile)
 
                 End If
@@ -288,7 +288,7 @@ Public Class CheckLizenz
                                 szTxtDecrypt = szUserPath & "\Desktop\pvhotel20.txt"
                             End If
 
-                            FileIsDecrypt = o.DecryptFile(mEnc_Pw, _LizFilePath, szTxtDecrypt)
+                            FileIsDecrypt = mEncoder.DecryptFile(mEnc_Pw, _LizFilePath, szTxtDecrypt)
 
                             Reader = New StreamReader(szTxtDecrypt, Encoding.Default)
 
@@ -313,7 +313,7 @@ Public Class CheckLizenz
                         reader.Close()
 
                         Try
-                            szTxtDecrypt = o.DecryptA(mEnc_Pw, szTxtEncrypt)
+                            szTxtDecrypt = mEncoder.DecryptA(mEnc_Pw, szTxtEncrypt)
                         Catch ex As Exception
                             If _bAnzeigen Then
                                 MsgBox(cMess4)
@@ -331,7 +331,7 @@ Public Class CheckLizenz
 
                         sTmpFile = szUserPath & "\Desktop\pvgk37.txt"
 
-                        FileIsDecrypt = o.DecryptFile(mEnc_Pw, _LizFilePath, sTmpFile)
+                        FileIsDecrypt = mEncoder.DecryptFile(mEnc_Pw, _LizFilePath, sTmpFile)
 
                         Dim reader As New StreamReader(sTmpFile, Encoding.Default)
                         Do While reader.Peek >= 0
