@@ -216,11 +216,6 @@ Public Class CheckLizenz
 
     Private Sub LoadRegistrierung()
 
-        Dim cToDay As String = CType(System.DateTime.Now, String)
-        Dim PC_Name As String = ""
-        Dim eC As Integer = 0, iC As Integer = 0
-        Dim strInfo As String = ""
-        Dim arrZeile() As String = Nothing
         Dim LANGER_NAME As String = ""
         Dim lLizenz As Long = 0
 
